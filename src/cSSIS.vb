@@ -95,6 +95,7 @@ Public Class cSSIS
 
     Public ReadOnly Property IsRunning As Boolean
         Get
+            Return _mySync IsNot Nothing AndAlso _mySync.pIsRunning
         End Get
     End Property
 
@@ -173,6 +174,7 @@ Public Class cSSIS
 
         End Try
 
+        bOkay = bSync Or bBackUp
 
         ' Closing here makes the next cycle's first message start a fresh file.
         Log_Stop()
