@@ -117,14 +117,14 @@ Public Class cSSIS
         bInProgress = True
 
 
-        ' The Run flag is cleared in the file as soon as it is read, so a manual request triggers
-        ' exactly one cycle covering all folders.
-        Using oxml As New XMLTool(Path.Combine(_MainSettingsPath, "SperrstundIS.xml"))
-            bRun = oxml.pBoolean("Service", "Run")
-            If bRun Then oxml.pBoolean("Service", "Run") = False
-        End Using
-
         Try
+
+            ' The Run flag is cleared in the file as soon as it is read, so a manual request triggers
+            ' exactly one cycle covering all folders.
+            Using oxml As New XMLTool(Path.Combine(_MainSettingsPath, "SperrstundIS.xml"))
+                bRun = oxml.pBoolean("Service", "Run")
+                If bRun Then oxml.pBoolean("Service", "Run") = False
+            End Using
 
 
             For Each oSettings As SSIS_Settings In _Settings
@@ -171,7 +171,7 @@ Public Class cSSIS
             End If
 
         Catch ex As Exception
-
+            SSIS_Service.LogEvent("Allgemeiner Fehler" & vbNewLine & ex.Message, EventLogEntryType.Error)
         End Try
 
         bOkay = bSync Or bBackUp

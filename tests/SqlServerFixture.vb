@@ -11,7 +11,19 @@ Public Class SqlServerFixture
 
     Public Sub New()
         Port = StartServer("14.0.1000")
+        ' Mono keeps the event log as files here, one an entry.
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(Root, "eventlog"))
     End Sub
+
+    ''' <summary>Returns the event log entries written since the last call, and removes them.</summary>
+    Public Function TakeEventLog() As String
+        Dim strFolder As String = Path.Combine(Root, "eventlog", "Application")
+        If Not Directory.Exists(strFolder) Then Return ""
+        Dim strFiles() As String = Directory.GetFiles(strFolder, "*.log")
+        Dim strText As String = String.Join(vbLf, Array.ConvertAll(strFiles, AddressOf File.ReadAllText))
+        Array.ForEach(strFiles, AddressOf File.Delete)
+        Return strText
+    End Function
 
     ''' <summary>Starts one more stand-in that reports the given server version; returns its port.</summary>
     Public Function StartServer(Version As String) As Integer

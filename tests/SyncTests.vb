@@ -35,7 +35,11 @@ Public Class SyncTests
     Public Sub SyncRequests_BySyncRowAndByServiceRun_AreResetAfterUse()
         Dim strPath As String = F.NewSettings("request", F.ConnectionString("Request"))
         Dim oSSIS As New cSSIS(strPath)
+        Dim strXml As String = File.ReadAllText(Path.Combine(strPath, "SperrstundIS.xml"))
 
+        File.WriteAllText(Path.Combine(strPath, "SperrstundIS.xml"), "<SperrstundIS>")
+        Assert.False(oSSIS.DoWork())
+        File.WriteAllText(Path.Combine(strPath, "SperrstundIS.xml"), strXml)
         Assert.True(oSSIS.DoWork())
         Assert.False(oSSIS.DoWork())
 
@@ -64,6 +68,12 @@ Public Class SyncTests
         Assert.True(New cSSIS(strMain).DoWork())
         Assert.Equal("Service", F.Query("MultiA", "SELECT LstUser FROM s_Devices WHERE ID=@p0", "Dev-a"))
         Assert.Equal("Service", F.Query("MultiB", "SELECT LstUser FROM s_Devices WHERE ID=@p0", "Dev-b"))
+
+        Dim oSSIS As New cSSIS(strMain)
+        File.WriteAllText(Path.Combine(strMain, "a", "SperrstundIS.xml"), "<SperrstundIS>")
+        F.TakeEventLog()
+        oSSIS.DoWork()
+        Assert.Contains("Allgemeiner Fehler", F.TakeEventLog())
     End Sub
 
     <Fact>
