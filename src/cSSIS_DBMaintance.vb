@@ -34,9 +34,9 @@ Public Class cSSIS_DBMaintance
             _App.Close()
             _App.Dispose()
         Catch ex As Exception
-
+            RaiseEvent Log(ex.Message)
         End Try
-        ' Reached even after an exception, since the catch swallows it, so a failed backup never
+        ' Reached even after an exception, since the catch takes it, so a failed backup never
         ' blocks later runs.
         _bRunning = False
         Return bval
