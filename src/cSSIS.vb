@@ -144,14 +144,14 @@ Public Class cSSIS
                 If oSettings.DBBackUp_IsTime Then
 
                     Dim oMsSql As New SperrstundIS.DB.MSSQL_DB(Settings.GetInstance.Common.DeviceID)
-                    Dim strFolder As String
+                    Dim strResult As String
 
                     ' An empty result means success; anything else is the error text.
-                    strFolder = oMsSql.BackUp(False)
-                    If strFolder = "" Then
+                    strResult = oMsSql.BackUp(False)
+                    If strResult = "" Then
                         LogAdd("Datenbank wurde erfolgreich gesichert.")
                     Else
-                        LogAdd(strFolder)
+                        LogAdd(strResult)
                         LogAdd("Datenbank wurde NICHT gesichert!")
                     End If
 
