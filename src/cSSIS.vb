@@ -55,9 +55,7 @@ Public Class cSSIS
         ' In multi mode every direct subfolder holding a SperrstundIS.xml counts as its own
         ' installation. The main folder itself is not added.
         If Settings.GetInstance.Common.Multi = True Then
-            Dim strPaths() As String
-            strPaths = IO.Directory.GetDirectories(SettingsPath)
-            For Each path As String In strPaths
+            For Each path As String In IO.Directory.GetDirectories(SettingsPath)
                 If IO.File.Exists(IO.Path.Combine(path, "SperrstundIS.xml")) = True Then
                     oSettings = New SSIS_Settings(path)
 
