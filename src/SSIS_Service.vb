@@ -206,8 +206,6 @@ Public Class SSIS_Service
 
     Public Shared Sub LogEvent(ByVal sMessage As String, Optional EntryType As EventLogEntryType = EventLogEntryType.Information)
         Try
-            Dim objEventLog As New EventLog("Application")
-
             ' Creating an event source needs administrative rights. Any failure in here is
             ' swallowed, so logging never breaks the caller.
             If Not EventLog.SourceExists("SperrstundIS") Then
